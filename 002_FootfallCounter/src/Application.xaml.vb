@@ -52,6 +52,7 @@ Class Application
         Dim q = From tbl In e.ru_Customers
             Where tbl.LoginEmail = username And tbl.LoginPassword = password
         If q.Count > 0 Then
+            isAuthenticated = True
             currentCustomer = q.First()
             If q.First.is30DayTrial = True Then
                 If GetNetworkTime() > DateAdd(DateInterval.Day, 30, CDate(currentCustomer.SignUpDate)) Then

@@ -1,5 +1,9 @@
 Public Class DatabaseMigrator
 
+    Public Sub New()
+        MigrateDatabase()
+    End Sub
+
     ''' <summary>
     ''' Each command uses its own context and commits on its own.
     ''' </summary>

@@ -1,5 +1,3 @@
-Imports Footfall_Counter.TorbeVioNew
-
 ''' <summary>
 ''' Every 5 seconds, uploads local entries not yet marked synced to the reporting database for the
 ''' configured location.
@@ -63,7 +61,7 @@ Public Class DatabaseSyncEngine
                                              Logger.Log.Debug("Checking if Exists")
                                              If existing.Count = 0 Then
                                                  Logger.Log.Debug("Does Not Exist, Sync " & item.EntryTime)
-                                                 Dim newRec As New TorbeVioNew.ru_Metric_PeopleCounter()
+                                                 Dim newRec As New ru_Metric_PeopleCounter()
                                                  With newRec
                                                      .LocationID = My.Settings.Location
                                                      Dim entryTime As DateTime = item.EntryDate

@@ -187,7 +187,7 @@ Public Class SetupWizard
     End Sub
 
     Public Sub SetEnabled()
-        If isLoggedIn = True Then
+        If My.Application.isAuthenticated = True Then
             tabAdministration.IsEnabled = True
             tabCameras.IsEnabled = True
             tabLocation.IsEnabled = True
@@ -316,7 +316,7 @@ Public Class SetupWizard
 
     Private Sub tabSetup_SelectionChanged(ByVal sender As System.Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs) Handles tabSetup.SelectionChanged
         ' Change next and previous button availability
-        If isLoggedIn = True Then
+        If My.Application.isAuthenticated = True Then
             If tabSetup.SelectedIndex = 0 Then
                 cmdPrevious.IsEnabled = False
             Else

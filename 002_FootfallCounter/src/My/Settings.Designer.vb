@@ -256,6 +256,18 @@ Partial Friend NotInheritable Class MySettings
             Me("UpdateRequired") = value
         End Set
     End Property
+    
+    <Global.System.Configuration.UserScopedSettingAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Configuration.DefaultSettingValueAttribute("http://www.vendor.example/footfallupdate.zip")>  _
+    Public Property UpdateURL() As String
+        Get
+            Return CType(Me("UpdateURL"),String)
+        End Get
+        Set
+            Me("UpdateURL") = value
+        End Set
+    End Property
 End Class
 End Namespace
 
