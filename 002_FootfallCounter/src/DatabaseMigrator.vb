@@ -51,7 +51,7 @@ Public Class DatabaseMigrator
                              & " " & oEntry.EntryTime.Hour.ToString("00") _
                             & ":" & oEntry.EntryTime.Minute.ToString("00") _
                             & ":" & oEntry.EntryTime.Second.ToString("00") _
-                            & "." & oEntry.EntryTime.Millisecond.ToString("00") _
+                            & "." & oEntry.EntryTime.Millisecond.ToString("000") _
                            & "' WHERE EntryID=" & oEntry.EntryID
                         ExecuteCommand(strSQLCommand)
                     Next

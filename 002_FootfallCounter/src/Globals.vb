@@ -3,18 +3,15 @@ Imports System.Net.Sockets
 
 ''' <summary>
 ''' What the windows and engines share: the cameras, the logged-in customer and location, the count
-''' since start, and the helpers they call.
+''' since start, and the helpers they call. The tray icon's part is in TaskbarIcon.vb.
 ''' </summary>
-Public Module Globals
+Partial Module Globals
     Public camlist As New List(Of Camera)
     Public currentCamera As Camera
     Public currentCustomer As ru_Customers
     Public currentLocation As ru_Customers_Location
     Public peopleCounted As Integer
     Public Event NewEntryDetected()
-
-    Private taskbarIcon As Forms.NotifyIcon
-    Private showTaskbarWindow As Action
 
     ''' <summary>
     ''' Creates the camera for a stored record and joins its detections to the count that MainWindow
@@ -54,32 +51,6 @@ Public Module Globals
             Return Reflection.Assembly.GetExecutingAssembly().GetName().Version
         End Get
     End Property
-
-    ''' <summary>
-    ''' Shows the one tray icon; double-clicking it shows the window again.
-    ''' </summary>
-    Public Sub CreateTaskbarIcon(window As Window)
-        If taskbarIcon Is Nothing Then
-            taskbarIcon = New Forms.NotifyIcon With {
-                .Icon = Drawing.Icon.ExtractAssociatedIcon(Reflection.Assembly.GetExecutingAssembly().Location),
-                .Text = "Footfall Counter"}
-            AddHandler taskbarIcon.DoubleClick, Sub() showTaskbarWindow()
-        End If
-        showTaskbarWindow = Sub()
-                                window.Show()
-                                window.WindowState = WindowState.Normal
-                                window.Activate()
-                            End Sub
-        taskbarIcon.Visible = True
-    End Sub
-
-    ''' <summary>
-    ''' Removes the tray icon and shuts the program down; Application_Exit then closes the cameras.
-    ''' </summary>
-    Public Sub CloseApp()
-        If taskbarIcon IsNot Nothing Then taskbarIcon.Dispose()
-        System.Windows.Application.Current.Shutdown()
-    End Sub
 
     ''' <summary>
     ''' The time from the NTP server pool.ntp.org over UDP port 123. It throws when the server can't be
