@@ -19,7 +19,7 @@ Public Class CountingTests
     ''' Streams a blank frame, then the block in each given place followed by a blank frame, and
     ''' returns the camera once every frame has been through it.
     ''' </summary>
-    Private Shared Function WatchCrossing(ByRef entriesRaised As Integer, ParamArray blockLefts As Integer()) As Camera
+    Private Shared Function WatchCrossing(ByRef entriesRaised As Integer, isInverse As Boolean, ParamArray blockLefts As Integer()) As Camera
         UseFreshCopy()
         Dim frames As New List(Of Bitmap) From {Frame(-1)}
         For Each blockLeft In blockLefts
@@ -31,7 +31,7 @@ Public Class CountingTests
         AddHandler NewEntryDetected, onEntry
         Using server As New MjpegServer(frames)
             Dim ctx As New FootfallCounterEntities
-            Dim record As New Settings_Camera With {.CameraName = "Door", .CameraURL = server.Url, .Separation = 20, .CenterPixel = 50, .Orientation = "horizontal", .isDeleted = False}
+            Dim record As New Settings_Camera With {.CameraName = "Door", .CameraURL = server.Url, .Separation = 20, .CenterPixel = 50, .Orientation = "horizontal", .isInverse = isInverse, .isDeleted = False}
             ctx.Settings_Camera.Add(record)
             ctx.SaveChanges()
             Dim cam As Camera = newCamera(record, ctx)
@@ -53,7 +53,7 @@ Public Class CountingTests
     <SkippableFact>
     Public Sub BlockCrossingABCIsCountedOnceAndSaved()
         Dim raised As Integer
-        Dim cam As Camera = WatchCrossing(raised, 20, 40, 60)
+        Dim cam As Camera = WatchCrossing(raised, False, 20, 40, 60)
 
         Assert.Equal(1, cam.PeopleCounted)
         Assert.Equal(1, raised)
@@ -63,10 +63,19 @@ Public Class CountingTests
     <SkippableFact>
     Public Sub BlockCrossingCBAIsNotCounted()
         Dim raised As Integer
-        Dim cam As Camera = WatchCrossing(raised, 60, 40, 20)
+        Dim cam As Camera = WatchCrossing(raised, False, 60, 40, 20)
 
         Assert.Equal(0, cam.PeopleCounted)
         Assert.Equal(0, raised)
         Assert.Equal(0, UnsyncedEntries())
+    End Sub
+
+    <SkippableFact>
+    Public Sub InvertedCameraCountsBlockCrossingCBA()
+        Dim raised As Integer
+        Dim cam As Camera = WatchCrossing(raised, True, 60, 40, 20)
+
+        Assert.Equal(1, cam.PeopleCounted)
+        Assert.Equal(1, UnsyncedEntries())
     End Sub
 End Class
