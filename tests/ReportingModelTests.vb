@@ -2,10 +2,11 @@ Imports Xunit
 
 ''' <summary>
 ''' The reporting model against the shipped schema (DB\TorbeVio.sql) on the MariaDB server that .ci/run
-''' starts on 127.0.0.1, through the queries that Login, AddNewLocation and the sync engine make.
+''' starts on 127.0.0.1, through the queries that Login, AddNewLocation and the sync engine make, reached as
+''' the counter reaches it: by the config file's connection string TorbeVioEntities.
 ''' </summary>
 Public Class ReportingModelTests
-    Private Const ConnString As String = "metadata=res://*/TorbeVioModel.csdl|res://*/TorbeVioModel.ssdl|res://*/TorbeVioModel.msl;provider=MySql.Data.MySqlClient;provider connection string=""server=127.0.0.1;user id=footfall;password=footfall;Allow Zero Datetime=True;database=footfall_reporting;"""
+    Private ReadOnly ConnString As String = System.Configuration.ConfigurationManager.ConnectionStrings("TorbeVioEntities").ConnectionString
 
     <Fact>
     Public Sub CustomerLogsInAddsALocationAndItsCountsUpload()

@@ -4,7 +4,7 @@ Imports log4net
 
 Class Application
     Inherits System.Windows.Application
-    Public TorbeVioConnString As String = "metadata=res://*/TorbeVioModel.csdl|res://*/TorbeVioModel.ssdl|res://*/TorbeVioModel.msl;provider=MySql.Data.MySqlClient;provider connection string=""server=db.example;user id=<db-user>;password=<db-password>;Allow Zero Datetime=True;persist security info=True;database=rampupco_TorbeVio;"""
+    Public TorbeVioConnString As String = ConfigurationManager.ConnectionStrings("TorbeVioEntities").ConnectionString
     Public Property isLowCPUMode As Boolean = False
     Public Property ReportEng As ReportingEngine
     Public Property DBSyncEngine As DatabaseSyncEngine
