@@ -11,7 +11,10 @@ Public Class UpdateEngine
         Try
             ' A pid that is not a number or has no process throws. The update continues anyway.
             Process.GetProcessById(pid).Close()
-            Process.GetProcessById(pid).Kill()
+            Dim running As Process = Process.GetProcessById(pid)
+            running.Kill()
+            ' Kill returns at once; the program's files stay locked until it has exited.
+            running.WaitForExit()
         Catch ex As Exception
             ' Outside debug runs, failures here are silent.
             If My.Application.isDebugging = True Then
