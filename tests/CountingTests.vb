@@ -58,6 +58,9 @@ Public Class CountingTests
         Assert.Equal(1, cam.PeopleCounted)
         Assert.Equal(1, raised)
         Assert.Equal(1, UnsyncedEntries())
+
+        cam.URL = "http://localhost/door.mjpg"
+        Assert.Equal("http://localhost/door.mjpg", cam.objCamera.CameraURL)
     End Sub
 
     <SkippableFact>

@@ -29,6 +29,10 @@ Public Class AddCamera
     End Sub
 
     Private Sub Save_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Save.Click
+        If txtURL.Text = "" And IsNothing(cmbLocalSource.SelectedItem) Then
+            MessageBox.Show("Select a camera from the drop down or enter an MJPEG URL.", "Error Adding Camera", MessageBoxButton.OK, MessageBoxImage.Error)
+            Exit Sub
+        End If
         With newCamera
             .CameraName = "New Camera"
             .Separation = 75

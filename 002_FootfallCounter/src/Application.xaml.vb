@@ -131,6 +131,7 @@ Class Application
         Dim rkApp As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\\Microsoft\\Windows\\CurrentVersion\\Run", True)
         Dim sExePath As String = System.Reflection.Assembly.GetExecutingAssembly.Location
         rkApp.SetValue("TorbeVio Footfall Counter", sExePath)
+        rkApp.Close()
 
         Logger.Log.Debug("Setting DB Path")
         Dim config As System.Configuration.Configuration = _

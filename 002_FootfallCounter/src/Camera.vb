@@ -30,7 +30,7 @@ Public Class Camera
             Return objCamera.CameraURL
         End Get
         Set(value As String)
-            objCamera.CameraURL = URL
+            objCamera.CameraURL = value
         End Set
     End Property
 
@@ -91,7 +91,7 @@ Public Class Camera
                 For iFrameIndex As Integer = 0 To lstFrameTimes.Count - 2
                     Dim dt As New TimeSpan
                     dt = lstFrameTimes(iFrameIndex + 1) - lstFrameTimes(iFrameIndex)
-                    lstFramerateValues.Add(dt.Milliseconds)
+                    lstFramerateValues.Add(dt.TotalMilliseconds)
                 Next
                 Return Math.Round(1000 / lstFramerateValues.Average, 0)
             Else
@@ -270,9 +270,12 @@ Public Class Camera
                     If Not Directory.Exists(strPath) Then
                         Directory.CreateDirectory(strPath)
                     End If
-                    Dim bmFrame As New Bitmap(VideoPlayer.GetCurrentVideoFrame())
+                    Dim currentFrame As Bitmap = VideoPlayer.GetCurrentVideoFrame()
+                    Dim bmFrame As New Bitmap(currentFrame)
                     Dim strTargetFilename As String = strPath & TimeStampFileString & ".jpg"
                     bmFrame.Save(strTargetFilename, Drawing.Imaging.ImageFormat.Jpeg)
+                    bmFrame.Dispose()
+                    currentFrame.Dispose()
 
 
                     objDetected.FileName = strTargetFilename

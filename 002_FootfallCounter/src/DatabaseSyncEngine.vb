@@ -73,9 +73,9 @@ Public Class DatabaseSyncEngine
                                                      .EntryTime = adjustedDate
                                                  End With
                                                  Logger.Log.Debug("Created record for insertion")
-                                                 torbevioCtx.ru_Metric_PeopleCounter.Add(newRec)
+                                                 ctxt401.ru_Metric_PeopleCounter.Add(newRec)
                                                  Logger.Log.Debug("Saving to database")
-                                                 torbevioCtx.SaveChanges()
+                                                 ctxt401.SaveChanges()
                                              End If
                                              Logger.Log.Debug("Setting item as synced")
                                              ' Changes the flag in memory only; the single
@@ -87,7 +87,6 @@ Public Class DatabaseSyncEngine
                                              ' later tick; the loop continues with the next entry.
                                              Dim exh As New ExceptionHandler(ex)
                                              RaiseEvent StatusChanged("Error syncing-" & ex.Message)
-                                             Me.isSyncing = False
                                          End Try
                                      Next
                                      Logger.Log.Debug("Update record to synced.")
@@ -97,6 +96,15 @@ Public Class DatabaseSyncEngine
 
                                  End Sub)
         SyncTask.Start()
+        ' A failure outside the per-entry catch, such as the local count or the final save, still
+        ' ends the run, so the next tick syncs again.
+        SyncTask.ContinueWith(Sub(ended)
+                                  If ended.IsFaulted Then
+                                      Dim exh As New ExceptionHandler(ended.Exception.InnerException)
+                                      RaiseEvent StatusChanged("Error syncing-" & ended.Exception.InnerException.Message)
+                                  End If
+                                  Me.isSyncing = False
+                              End Sub)
 
     End Sub
 

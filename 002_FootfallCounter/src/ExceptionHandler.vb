@@ -20,7 +20,7 @@ Public Class ExceptionHandler
                 ' Port 587 with EnableSsl uses STARTTLS submission.
                 .Port = 587
                 .Host = "smtp.gmail.com"
-                .Credentials = New System.Net.NetworkCredential("error-reports@mailhost.example", "YOUR_SMTP_PASSWORD")
+                .Credentials = New System.Net.NetworkCredential("error-reports@mailhost.example", System.Configuration.ConfigurationManager.AppSettings("ErrorReportPassword"))
                 .Send(message)
             End With
         Catch ex As Exception

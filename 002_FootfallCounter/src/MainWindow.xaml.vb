@@ -166,6 +166,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub cmdInvert_Click(sender As Object, e As RoutedEventArgs) Handles cmdInvert.Click
+        If IsNothing(currentCamera) Then Exit Sub
         If currentCamera.objCamera.isInverse = True Then
             currentCamera.objCamera.isInverse = False
         Else
@@ -175,6 +176,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub cmdOrient_Click(sender As Object, e As RoutedEventArgs) Handles cmdOrient.Click
+        If IsNothing(currentCamera) Then Exit Sub
         ' An unset orientation counts as horizontal. Any value other than "horizontal" or Nothing
         ' becomes "horizontal".
         If currentCamera.objCamera.Orientation = "horizontal" Or IsNothing(currentCamera.objCamera.Orientation) Then

@@ -7,16 +7,17 @@ Module ManagementServiceHandler
     Public Sub InitManagementServiceHandler()
         Dim tmr As New Timer
         AddHandler tmr.Elapsed, Sub()
-                                    ' Only a faulted or never-opened client is replaced. A failed
-                                    ' Open or Join is ignored and retried on the next tick, every
-                                    ' 3 seconds.
-                                    If client.State = CommunicationState.Faulted Or client.State = CommunicationState.Created Then
+                                    ' Only a faulted, closed or never-opened client is replaced, and
+                                    ' the old one aborted. A failed Open or Join aborts the client,
+                                    ' so both are retried on the next tick, every 3 seconds.
+                                    If client.State = CommunicationState.Faulted Or client.State = CommunicationState.Closed Or client.State = CommunicationState.Created Then
+                                        client.Abort()
                                         client = New Footfall_Counter.ManagementService.ServiceClient(New InstanceContext(New ManagementServiceCallback))
                                         Try
                                             client.Open()
                                             client.Join()
                                         Catch ex As Exception
-
+                                            client.Abort()
                                         End Try
                                     End If
                                 End Sub

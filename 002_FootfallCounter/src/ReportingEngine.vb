@@ -26,7 +26,7 @@ Public Class ReportingEngine
 
             msg.From = New MailAddress(My.Settings.SMTPSenderEmail)
             ' Recipients are separated by semicolons.
-            Dim EmailArray = My.Settings.EmailAddressList.Split(CChar(";"))
+            Dim EmailArray = My.Settings.EmailAddressList.Split({CChar(";")}, StringSplitOptions.RemoveEmptyEntries)
             For i = 0 To EmailArray.Count - 1
                 msg.To.Add(New MailAddress(EmailArray(i)))
             Next
@@ -64,8 +64,8 @@ Public Class ReportingEngine
         isCurrentlySending = True
         If My.Settings.isSendingReport = True Then
             If DateTime.Compare(My.Settings.LastReportSent, Now.Date) < 0 Then
-                ' Strictly after the set hour: a 22:00 setting first sends at 23:00.
-                If Now.Hour > My.Settings.ReportSendTime.Hour Then
+                ' From the set hour on: a 22:00 setting first sends at 22:00.
+                If Now.Hour >= My.Settings.ReportSendTime.Hour Then
                     SendReportNow(Now, True)
                 End If
             End If

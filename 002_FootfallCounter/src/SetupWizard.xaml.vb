@@ -263,7 +263,8 @@ Public Class SetupWizard
     End Sub
 
     Private Sub SetupWizard_Closing(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
-        Me.DialogResult = False
+        ' Finish has already set True; only a window closed without a result reports False.
+        If IsNothing(Me.DialogResult) Then Me.DialogResult = False
     End Sub
 
     Private Sub cmdQuit_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles cmdQuit.Click
