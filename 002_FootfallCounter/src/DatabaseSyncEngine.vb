@@ -37,7 +37,6 @@ Public Class DatabaseSyncEngine
                                      Logger.Log.Debug("Setting Syncing to True")
                                      Me.isSyncing = True
 
-                                     Dim torbevioCtx As New TorbeVioEntities(My.Application.TorbeVioConnString)
                                      ' Each qry.Count runs a separate count query against the
                                      ' local database.
                                      If qry.Count > 0 Then
