@@ -24,9 +24,9 @@ Partial Public Class Application
     Property isDebugging = False
 
     Private Sub Application_Startup(sender As Object, e As System.Windows.StartupEventArgs) Handles Me.Startup
-        Dim formatter = New CommandLine.Parser
+        Dim parser = New CommandLine.Parser
 
-        formatter.ParseArguments(e.Args, CommandLineArguments)
+        parser.ParseArguments(e.Args, CommandLineArguments)
 
         ' The update runs only when all three options were given. The UpdateEngine constructor
         ' ends the process, so the line below runs only when an option is missing.
