@@ -39,8 +39,8 @@ Public Class ReportingModelTests
             torbevioCtx.ru_Metric_PeopleCounter.Add(New ru_Metric_PeopleCounter With {.LocationID = locationID, .EntryTime = entryTime})
             torbevioCtx.SaveChanges()
         End Using
-        Using ctxt401 As New TorbeVioEntities(ConnString)
-            Dim existing = From tbl In ctxt401.ru_Metric_PeopleCounter Where tbl.EntryTime = entryTime And tbl.LocationID = locationID
+        Using reportingCtx As New TorbeVioEntities(ConnString)
+            Dim existing = From tbl In reportingCtx.ru_Metric_PeopleCounter Where tbl.EntryTime = entryTime And tbl.LocationID = locationID
             Assert.Equal(1, existing.Count)
         End Using
     End Sub

@@ -15,7 +15,6 @@ Public Class DatabaseSyncEngine
                                   If Not isSyncing Then
                                       Logger.Log.Debug("DB Not Syncing, Proceed")
                                       Dim ctx As New Footfall_Counter.FootfallCounterEntities()
-                                      Dim torbevioCtx As New TorbeVioEntities(My.Application.TorbeVioConnString)
                                       Logger.Log.Debug("Querying Synced Records")
                                       Dim qry = From tbl In ctx.Entries Where tbl.isDBSynced <> 1
                                       Logger.Log.Debug("Syncing Records")
@@ -48,14 +47,14 @@ Public Class DatabaseSyncEngine
                                          Logger.Log.Debug("Begin Sync")
                                          iter = iter + 1
                                          RaiseEvent StatusChanged("syncing " & iter & "/" & qry.Count)
-                                         Dim ctxt401 As New TorbeVioEntities(My.Application.TorbeVioConnString)
+                                         Dim reportingCtx As New TorbeVioEntities(My.Application.TorbeVioConnString)
                                          Logger.Log.Debug("Querying Database")
                                          Dim locationID As Long = CLng(My.Settings.Location)
                                          ' An entry already uploaded with the same time and
                                          ' location is not inserted again but is still marked
                                          ' synced, so an upload whose flag never got saved is not
                                          ' duplicated.
-                                         Dim existing = From tbl In ctxt401.ru_Metric_PeopleCounter Where tbl.EntryTime = item.EntryTime And tbl.LocationID = locationID
+                                         Dim existing = From tbl In reportingCtx.ru_Metric_PeopleCounter Where tbl.EntryTime = item.EntryTime And tbl.LocationID = locationID
                                          Try
                                              Logger.Log.Debug("Checking if Exists")
                                              If existing.Count = 0 Then
@@ -63,18 +62,18 @@ Public Class DatabaseSyncEngine
                                                  Dim newRec As New ru_Metric_PeopleCounter()
                                                  With newRec
                                                      .LocationID = My.Settings.Location
-                                                     Dim entryTime As DateTime = item.EntryDate
-                                                     Dim entrySplitLoad As DateTime = item.EntryTime
+                                                     Dim entryDate As DateTime = item.EntryDate
+                                                     Dim entryTime As DateTime = item.EntryTime
                                                      ' Day comes from EntryDate, hour to millisecond from
                                                      ' EntryTime. A null EntryDate throws on conversion,
                                                      ' so that entry stays unsynced.
-                                                     Dim adjustedDate As New DateTime(entryTime.Year, entryTime.Month, entryTime.Day, entrySplitLoad.Hour, entrySplitLoad.Minute, entrySplitLoad.Second, entrySplitLoad.Millisecond)
+                                                     Dim adjustedDate As New DateTime(entryDate.Year, entryDate.Month, entryDate.Day, entryTime.Hour, entryTime.Minute, entryTime.Second, entryTime.Millisecond)
                                                      .EntryTime = adjustedDate
                                                  End With
                                                  Logger.Log.Debug("Created record for insertion")
-                                                 ctxt401.ru_Metric_PeopleCounter.Add(newRec)
+                                                 reportingCtx.ru_Metric_PeopleCounter.Add(newRec)
                                                  Logger.Log.Debug("Saving to database")
-                                                 ctxt401.SaveChanges()
+                                                 reportingCtx.SaveChanges()
                                              End If
                                              Logger.Log.Debug("Setting item as synced")
                                              ' Changes the flag in memory only; the single
@@ -124,11 +123,11 @@ Public Class DatabaseSyncEngine
             For Each item In duplicates
                 If item.Count > 1 Then
                     Logger.Log.Info("Duplicate time -" & item.EntryTime)
-                    Dim ctx4012 As New FootfallCounterEntities()
-                    Dim removeList = From tbl In ctx4012.Entries Where tbl.EntryTime = item.EntryTime
+                    Dim removeCtx As New FootfallCounterEntities()
+                    Dim removeList = From tbl In removeCtx.Entries Where tbl.EntryTime = item.EntryTime
                     Logger.Log.Info("Removing Duplicate Record ID:" & removeList.First.EntryID)
-                    ctx4012.Entries.Remove(removeList.First)
-                    ctx4012.SaveChanges()
+                    removeCtx.Entries.Remove(removeList.First)
+                    removeCtx.SaveChanges()
 
                 End If
 
