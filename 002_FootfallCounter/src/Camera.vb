@@ -89,8 +89,7 @@ Public Class Camera
                 ' Calculate frame rate based on last 10 frames.
                 Dim lstFramerateValues As New List(Of Double)
                 For iFrameIndex As Integer = 0 To lstFrameTimes.Count - 2
-                    Dim dt As New TimeSpan
-                    dt = lstFrameTimes(iFrameIndex + 1) - lstFrameTimes(iFrameIndex)
+                    Dim dt As TimeSpan = lstFrameTimes(iFrameIndex + 1) - lstFrameTimes(iFrameIndex)
                     lstFramerateValues.Add(dt.TotalMilliseconds)
                 Next
                 Return Math.Round(1000 / lstFramerateValues.Average, 0)
@@ -198,7 +197,6 @@ Public Class Camera
         Dim names As New List(Of String)
         For Each id As FilterInfo In ids
             names.Add(id.MonikerString)
-            Dim dd As New VideoCaptureDevice(id.MonikerString)
         Next
         VideoPlayer = New AForge.Controls.VideoSourcePlayer()
         Dim _source As Object
@@ -214,7 +212,7 @@ Public Class Camera
         VideoPlayer.VideoSource = _source
         VideoPlayer.Start()
         AddHandler VideoPlayer.NewFrame, AddressOf newFrame
-        AddHandler tmr.Tick, AddressOf t
+        AddHandler tmr.Tick, AddressOf tmr_Tick
     End Sub
 
     Private Sub ResetSequence()
@@ -227,30 +225,29 @@ Public Class Camera
     Private Sub newFrame(ByVal sender As Object, ByRef image As System.Drawing.Bitmap)
         _lastFrame = image
         If Not IsNothing(detector) Then
-            Dim id As New ProcessOutput
-            id = detector.ProcessFrame(image, DetectionSettings)
+            Dim output As ProcessOutput = detector.ProcessFrame(image, DetectionSettings)
             Dim intMotionLevel As Integer = 1
             ' A zone's letter is added only when its movement reaches the threshold and is
             ' strictly higher than both other zones. A tie adds no letter.
-            If id.movementA >= intMotionLevel Then
-                If id.movementA > id.movementB And id.movementA > id.movementC Then
+            If output.movementA >= intMotionLevel Then
+                If output.movementA > output.movementB And output.movementA > output.movementC Then
                     SequenceAppend("a")
                 End If
             End If
-            If id.movementB >= intMotionLevel Then
+            If output.movementB >= intMotionLevel Then
 
-                If id.movementB > id.movementA And id.movementB > id.movementC Then
+                If output.movementB > output.movementA And output.movementB > output.movementC Then
                     SequenceAppend("b")
                 End If
             End If
-            If id.movementC >= intMotionLevel Then
-                If id.movementC > id.movementA And id.movementC > id.movementB Then
+            If output.movementC >= intMotionLevel Then
+                If output.movementC > output.movementA And output.movementC > output.movementB Then
                     SequenceAppend("c")
                 End If
             End If
             ' Quiet means every zone is at or below the threshold. Any motion stops the timer, so
             ' the sequence survives short pauses under 500 ms.
-            If id.movementA <= intMotionLevel And id.movementB <= intMotionLevel And id.movementC <= intMotionLevel Then
+            If output.movementA <= intMotionLevel And output.movementB <= intMotionLevel And output.movementC <= intMotionLevel Then
                 tmr.Start()
             Else
                 tmr.Stop()
@@ -263,7 +260,7 @@ Public Class Camera
                 Dim objDetected As New DetectedObject()
                 objDetected.CameraID = objCamera.CameraID
                 objDetected.Time = Now
-                objDetected.MotionLevel = Math.Round(id.motionLevel, 4)
+                objDetected.MotionLevel = Math.Round(output.motionLevel, 4)
                 If My.Settings.isDebug Then
                     ' Save the camera frame.
                     Dim strPath As String = "c:\temp\frames\"
@@ -287,7 +284,7 @@ Public Class Camera
                 ResetSequence()
 
             End If
-            RaiseEvent GotNewFrame(id)
+            RaiseEvent GotNewFrame(output)
 
         End If
         incrementFrameRate()
@@ -352,7 +349,7 @@ Public Class Camera
         SaveChanges()
     End Sub
 
-    Private Sub t()
+    Private Sub tmr_Tick()
         ResetSequence()
     End Sub
 End Class
