@@ -32,7 +32,6 @@ Class Application
             cam.CloseVideoSource()
         Next
         camlist.Clear()
-        Dim entityTemp As New FootfallCounterEntities
         Dim entity As New FootfallCounterEntities
         Dim qCameras = From tbl In entity.Settings_Camera
                        Where tbl.isDeleted <> True And Not tbl.isDeleted Is Nothing
@@ -128,7 +127,7 @@ Class Application
         SetThreadExecutionState(EXECUTION_STATE.ES_CONTINUOUS Or EXECUTION_STATE.ES_SYSTEM_REQUIRED)
 
         Logger.Log.Debug("Setting Application to Load At Startup")
-        Dim rkApp As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\\Microsoft\\Windows\\CurrentVersion\\Run", True)
+        Dim rkApp As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
         Dim sExePath As String = System.Reflection.Assembly.GetExecutingAssembly.Location
         rkApp.SetValue("TorbeVio Footfall Counter", sExePath)
         rkApp.Close()
@@ -139,9 +138,9 @@ Class Application
         Dim section As ConnectionStringsSection = _
             DirectCast(config.GetSection("connectionStrings"), ConnectionStringsSection)
 
-        Dim folderDest As String = System.IO.Directory.GetParent(System.Reflection.Assembly.GetExecutingAssembly().Location).FullName & "\DB\" & "db.s3db"
-        Dim sRV As String = "metadata=res://*/FootfallCounterModel.csdl|res://*/FootfallCounterModel.ssdl|res://*/FootfallCounterModel.msl;provider=System.Data.SQLite;provider connection string='data source=" & folderDest & "'"
-        section.ConnectionStrings("FootfallCounterEntities").ConnectionString = sRV
+        Dim dbPath As String = System.IO.Directory.GetParent(System.Reflection.Assembly.GetExecutingAssembly().Location).FullName & "\DB\" & "db.s3db"
+        Dim connectionString As String = "metadata=res://*/FootfallCounterModel.csdl|res://*/FootfallCounterModel.ssdl|res://*/FootfallCounterModel.msl;provider=System.Data.SQLite;provider connection string='data source=" & dbPath & "'"
+        section.ConnectionStrings("FootfallCounterEntities").ConnectionString = connectionString
 
         config.Save()
         ConfigurationManager.RefreshSection("connectionStrings")
