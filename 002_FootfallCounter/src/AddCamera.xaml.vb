@@ -7,11 +7,11 @@ Public Class AddCamera
 
     Public Sub PopulateCombo()
         Dim VideoCaptureDevices As New AForge.Video.DirectShow.FilterInfoCollection(AForge.Video.DirectShow.FilterCategory.VideoInputDevice)
-        For Each x As AForge.Video.DirectShow.FilterInfo In VideoCaptureDevices
+        For Each videoDevice As AForge.Video.DirectShow.FilterInfo In VideoCaptureDevices
             Dim lvs As New LocalVideoSource
             With lvs
-                .Name = x.Name
-                .Moniker = x.MonikerString
+                .Name = videoDevice.Name
+                .Moniker = videoDevice.MonikerString
             End With
             cmbLocalSource.Items.Add(lvs)
         Next

@@ -26,7 +26,7 @@ Public Class ReportingEngine
 
             msg.From = New MailAddress(My.Settings.SMTPSenderEmail)
             ' Recipients are separated by semicolons.
-            Dim EmailArray = My.Settings.EmailAddressList.Split({CChar(";")}, StringSplitOptions.RemoveEmptyEntries)
+            Dim EmailArray = My.Settings.EmailAddressList.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
             For i = 0 To EmailArray.Count - 1
                 msg.To.Add(New MailAddress(EmailArray(i)))
             Next

@@ -78,8 +78,8 @@ Public Class SetupWizard
 
             'For each camera
             Logger.Log.Debug("Adding Cameras To List")
-            For Each Camera In q2
-                lstCameras.Add(Camera)
+            For Each storedCamera In q2
+                lstCameras.Add(storedCamera)
             Next
 
         Catch ex As Exception
